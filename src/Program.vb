@@ -49,6 +49,7 @@ Public Class Program
     Public Shared Sub bdstcpConnected(sender As TCPConnection)
         ' The leading CRLF is sent before LOGIN on every new connection.
         bdstcp.SendData(vbCrLf & "LOGIN" & vbCrLf)
+        GetDelayUpdate()
     End Sub
 
     Public Shared Sub bdstcpDisconnected(sender As TCPConnection)
@@ -57,7 +58,6 @@ Public Class Program
 
     <STAThread()>
     Public Shared Sub Main(args As String())
-        Debugger.Launch()
         Dim assembly = Reflection.Assembly.GetExecutingAssembly()
         Dim resources = assembly.GetManifestResourceNames
 
@@ -81,7 +81,7 @@ Public Class Program
                                 [with].HelpWriter = Console.Error
                             End Function)
 
-        parser.ParseArguments(Of Options)(args).WithParsed(Of Options)(Sub(opts) RunPlugin(opts)).WithNotParsed(Function(errs) 1)
+        parser.ParseArguments(Of Options)(args).WithParsed(Sub(opts) RunPlugin(opts)).WithNotParsed(Function(errs) 1)
 
     End Sub
 
