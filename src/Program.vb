@@ -262,7 +262,7 @@ Public Class Program
                                                             Case "com.gallerel.bds.delaystate"
                                                                 CaptureSettings(args.Event.Context, args.[Event].Payload.Settings)
                                                                 GetDelayUpdate(args.Event.Context, args.[Event].Payload.Settings)
-                                                            Case "com.gallerel.bds.censorpre", "com.gallerel.bds.censorpost", "com.gallerel.bds.cough"
+                                                            Case "com.gallerel.bds.censorpre", "com.gallerel.bds.censorpost", "com.gallerel.bds.cough", "com.gallerel.bds.delaysafe"
                                                                 CaptureSettings(args.Event.Context, args.[Event].Payload.Settings)
                                                         End Select
                                                     End Function
