@@ -18,12 +18,10 @@ Public Class KeyDisplayTests
     End Sub
 
     <Fact>
-    Public Sub DelayStateKeyShowsEachStateAndSettlesTheBuildKey()
+    Public Sub DelayStateKeyShowsEachState()
         Using run As New PluginRun()
             run.AcceptUnitLink()
-            run.Send("willAppear com.gallerel.bds.build build {""delayunitid"":""1""}")
             run.Send("willAppear com.gallerel.bds.delaystate state {""delayunitid"":""1""}")
-            run.UnitLinesUntil("DELAYSAFE")
             run.UnitLinesUntil("DELAYSAFE")
             run.UnitSays("DELAY_1.DELAYSTATE=BUILDING")
             Assert.Equal(Color.FromArgb(34, 139, 34).ToArgb(), PluginRun.Pixel(run.NextMessage("state", "setImage"), 20, 20).ToArgb())

@@ -31,13 +31,15 @@ Public Class StartAndKeyTests
     End Sub
 
     <Fact>
-    Public Sub LogsInToTheUnitAndAgainAfterItDropsTheLink()
+    Public Sub LogsInToTheUnitAndAgainWithItsKeysQueriesAfterItDropsTheLink()
         Using run As New PluginRun()
             run.AcceptUnitLink()
             Assert.Equal({"LOGIN"}, run.UnitLinesUntil("LOGIN"))
+            run.Send("willAppear com.gallerel.bds.delaytime time {""delayunitid"":""1""}")
+            run.UnitLinesUntil("DELAYSAFE")
             run.DropUnitLink()
             run.AcceptUnitLink()
-            Assert.Equal({"LOGIN"}, run.UnitLinesUntil("LOGIN"))
+            Assert.Equal({"LOGIN", "LOGIN", "GET DELAY_1.DELAYSIZE"}, run.UnitLinesUntil("DELAYSIZE"))
         End Using
     End Sub
 
