@@ -49,6 +49,7 @@ Public Class Program
     Public Shared Sub bdstcpConnected(sender As TCPConnection)
         ' The leading CRLF is sent before LOGIN on every new connection.
         bdstcp.SendData(vbCrLf & "LOGIN" & vbCrLf)
+        ' Every captured key is queried again, so a new link gets the keys' subscriptions back.
         GetDelayUpdate()
     End Sub
 
