@@ -365,7 +365,7 @@ Public Class Program
     Public Shared Sub SendCensorPreCommand(context As String, value As String)
         Dim jo As JObject
         settings.TryGetValue(context, jo)
-        If jo IsNot Nothing Then
+        If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
             Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
             bdstcp.SendData("LOGIN" & vbCrLf &
                 "SET DELAY_" & unitid & ".CENSOR=" & value.ToUpper & vbCrLf)
@@ -375,7 +375,7 @@ Public Class Program
     Public Shared Sub SendCoughCommand(context As String, value As String)
         Dim jo As JObject
         settings.TryGetValue(context, jo)
-        If jo IsNot Nothing Then
+        If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
             Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
             bdstcp.SendData("LOGIN" & vbCrLf &
                         "SET DELAY_" & unitid & ".COUGH=" & value.ToUpper & vbCrLf)
@@ -385,7 +385,7 @@ Public Class Program
     Public Shared Sub SendCensorPostCommand(context As String, value As String)
         Dim jo As JObject
         settings.TryGetValue(context, jo)
-        If jo IsNot Nothing Then
+        If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
             Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
             bdstcp.SendData("LOGIN" & vbCrLf &
                         "SET DELAY_" & unitid & ".CENSORPOST=" & value.ToUpper & vbCrLf)
@@ -395,7 +395,7 @@ Public Class Program
     Public Shared Sub SendBuildCommand(context As String)
         Dim jo As JObject
         settings.TryGetValue(context, jo)
-        If jo IsNot Nothing Then
+        If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
             Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
             bdstcp.SendData("LOGIN" & vbCrLf &
                         "SET DELAY_" & unitid & ".DELAYCONTROL=BUILD" & vbCrLf)
@@ -405,7 +405,7 @@ Public Class Program
     Public Shared Sub SendExitCommand(context As String)
         Dim jo As JObject
         settings.TryGetValue(context, jo)
-        If jo IsNot Nothing Then
+        If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
             Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
             bdstcp.SendData("LOGIN" & vbCrLf &
                             "SET DELAY_" & unitid & ".DELAYCONTROL=EXIT" & vbCrLf)
@@ -415,7 +415,7 @@ Public Class Program
     Public Shared Sub SendDumpCommand(context As String)
         Dim jo As JObject
         settings.TryGetValue(context, jo)
-        If jo IsNot Nothing Then
+        If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
             Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
             bdstcp.SendData("LOGIN" & vbCrLf &
                             "SET DELAY_" & unitid & ".DELAYCONTROL=DUMP" & vbCrLf)
@@ -425,7 +425,7 @@ Public Class Program
     Public Shared Sub SendDumpAllCommand(context As String)
         Dim jo As JObject
         settings.TryGetValue(context, jo)
-        If jo IsNot Nothing Then
+        If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
             Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
             bdstcp.SendData("LOGIN" & vbCrLf &
                             "SET DELAY_" & unitid & ".DELAYCONTROL=DUMPALL" & vbCrLf)
@@ -587,7 +587,7 @@ Public Class Program
             For Each jo In delaytime.ToArray
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
-                If settingsjo IsNot Nothing Then
+                If settingsjo IsNot Nothing AndAlso settingsjo.Item("delayunitid") IsNot Nothing Then
                     Dim unitid = DirectCast(DirectCast(settingsjo.Item("delayunitid"), JValue).Value, Object)
                     If unit = unitid Then
                         ' A missing selectedValue starts as "1", so the first update without oride
@@ -620,7 +620,7 @@ Public Class Program
             For Each jo In delaytime.ToArray
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
-                If settingsjo IsNot Nothing Then
+                If settingsjo IsNot Nothing AndAlso settingsjo.Item("delayunitid") IsNot Nothing Then
                     Dim unitid = DirectCast(DirectCast(settingsjo.Item("delayunitid"), JValue).Value, Object)
                     If unit = unitid Then
                         If settings(jo.Key).Item("selectedValue") Is Nothing Then

@@ -54,6 +54,9 @@ Public Class KeyDisplayTests
     Public Sub BuildAndExitKeysAlternateWhileTheUnitBuildsOrExits()
         Using run As New PluginRun()
             run.AcceptUnitLink()
+            ' Keys with no unit yet are passed over.
+            run.Send("willAppear com.gallerel.bds.build newbuild")
+            run.Send("willAppear com.gallerel.bds.exit newexit")
             run.Send("willAppear com.gallerel.bds.build build {""delayunitid"":""1""}")
             run.Send("willAppear com.gallerel.bds.exit exit {""delayunitid"":""1""}")
             run.UnitLinesUntil("DELAYSAFE")
@@ -73,6 +76,7 @@ Public Class KeyDisplayTests
         Using run As New PluginRun()
             run.AcceptUnitLink()
             run.Send("willAppear com.gallerel.bds.build build")
+            run.Send("keyDown com.gallerel.bds.build build")
             run.Send("willAppear com.gallerel.bds.delaysafe safe")
             run.Send("didReceiveSettings com.gallerel.bds.build build {""delayunitid"":""2""}")
             run.Send("didReceiveSettings com.gallerel.bds.delaysafe safe {""delayunitid"":""2""}")
@@ -85,6 +89,9 @@ Public Class KeyDisplayTests
             run.Send("willAppear com.gallerel.bds.dump dump {""delayunitid"":""3""}")
             run.Send("keyDown com.gallerel.bds.dump dump")
             Assert.Equal("SET DELAY_3.DELAYCONTROL=DUMP", run.UnitLinesUntil("DELAYCONTROL").Last())
+            ' The press on the key with no unit yet did nothing, not even fail.
+            run.Send("{""event"":""applicationDidLaunch"",""payload"":{""application"":""x.exe""}}")
+            run.NextError("App Launch")
         End Using
     End Sub
 End Class

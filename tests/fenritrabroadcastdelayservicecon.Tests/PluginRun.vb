@@ -84,6 +84,7 @@ Public Class PluginRun
         Dim line As String = Nothing
         Do
             Assert.True(Errors.TryTake(line, 10000), $"nothing on standard error with {text}")
+            Assert.DoesNotContain("Exception", line)
         Loop Until line.Contains(text)
         Return line
     End Function
