@@ -570,10 +570,14 @@ Public Class Program
             Next
         End SyncLock
     End Sub
-    Public Shared Sub UpdateImage(delaytime As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Image)
+    Public Shared Sub UpdateImage(unit As String, delaytime As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Image)
         SyncLock delaytime
             For Each jo In delaytime.ToArray
-                connection.SetImageAsync(delaytimecount, jo.Key, SDKTarget.HardwareAndSoftware)
+                Dim settingsjo As JObject
+                settings.TryGetValue(jo.Key, settingsjo)
+                If settingsjo IsNot Nothing AndAlso unit = settingsjo.Value(Of String)("delayunitid") Then
+                    connection.SetImageAsync(delaytimecount, jo.Key, SDKTarget.HardwareAndSoftware)
+                End If
             Next
         End SyncLock
     End Sub
@@ -693,9 +697,8 @@ Public Class Program
                 End If
                 UpdateDelayStatus(delayunit, delaysafe, connection, delayvalue)
                 ' UpdateDelayStatus sets the "Delay Safe" or "Delay Not Safe" title only on keys
-                ' for this unit. UpdateImage then sends the colour to every delaysafe key,
-                ' whatever its unit.
-                UpdateImage(delaysafe, connection, bmp1)
+                ' for this unit, and UpdateImage sends the colour to the same keys.
+                UpdateImage(delayunit, delaysafe, connection, bmp1)
             End If
             ' A "DELAYSTATE=BUILDING" line matches here as well as above, so it updates both the
             ' state keys and the build keys.
