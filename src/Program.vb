@@ -482,6 +482,8 @@ Public Class Program
                             g.FillRectangle(New SolidBrush(Color.Green), 0, 189, yheight, 60)
                             connection.SetTitleAsync(delaytimecount, jo.Key, SDKTarget.HardwareAndSoftware)
                             connection.SetImageAsync(hHeight, jo.Key, SDKTarget.HardwareAndSoftware)
+                            g.Dispose()
+                            hHeight.Dispose()
                         End If
                     End If
                 End If
@@ -569,6 +571,8 @@ Public Class Program
                 End If
             Next
         End SyncLock
+        g.Dispose()
+        hHeight.Dispose()
     End Sub
     Public Shared Sub UpdateImage(unit As String, delaytime As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Image)
         SyncLock delaytime
@@ -615,6 +619,8 @@ Public Class Program
                 End If
             Next
         End SyncLock
+        g.Dispose()
+        hHeight.Dispose()
     End Sub
 
     Public Shared Sub UpdateExit(unit As String, delaytime As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, Optional oride As Boolean = False)
@@ -645,6 +651,8 @@ Public Class Program
                 End If
             Next
         End SyncLock
+        g.Dispose()
+        hHeight.Dispose()
     End Sub
     Public Shared Sub bdstcpDataReceived(sender As TCPConnection, Data As String, BytesReceived As Long)
         ' Splitting on CR or LF handles bare and CRLF line ends alike. A CRLF pair leaves an empty
@@ -699,6 +707,8 @@ Public Class Program
                 ' UpdateDelayStatus sets the "Delay Safe" or "Delay Not Safe" title only on keys
                 ' for this unit, and UpdateImage sends the colour to the same keys.
                 UpdateImage(delayunit, delaysafe, connection, bmp1)
+                g.Dispose()
+                bmp1.Dispose()
             End If
             ' A "DELAYSTATE=BUILDING" line matches here as well as above, so it updates both the
             ' state keys and the build keys.
