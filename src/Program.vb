@@ -449,9 +449,9 @@ Public Class Program
     ''' Draws the delay-time bar on every delaytime key whose delayunitid matches the reply's unit,
     ''' and sets the whole seconds as the title.
     ''' </summary>
-    Public Shared Sub UpdateDelayTime(unit As String, delaytime As Dictionary(Of String, Newtonsoft.Json.Linq.JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Object)
-        SyncLock delaytime
-            For Each jo In delaytime.ToArray
+    Public Shared Sub UpdateDelayTime(unit As String, keys As Dictionary(Of String, Newtonsoft.Json.Linq.JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Object)
+        SyncLock keys
+            For Each jo In keys.ToArray
                 Dim delayunitid As JValue
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
@@ -464,26 +464,26 @@ Public Class Program
                         If unit = unitid Then
                             ' The image path is relative, so it is resolved against the current
                             ' directory.
-                            Dim hHeight As Image = Image.FromFile("images/action1.png")
-                            Dim g As Graphics = Graphics.FromImage(hHeight)
+                            Dim keyImage As Image = Image.FromFile("images/action1.png")
+                            Dim g As Graphics = Graphics.FromImage(keyImage)
 
                             ' Without a delaySize each second draws 28.8 px, so a full 288 px bar
                             ' means 10 seconds.
-                            Dim yheight As Integer = CInt(28.8 * CInt(delaytimecount))
+                            Dim barWidth As Integer = CInt(28.8 * CInt(delaytimecount))
                             If settings(jo.Key).Item("delaySize") IsNot Nothing Then
                                 ' With a size the bar is scaled to 288 px. A size of "20" and a
                                 ' count of 5 give 288 / 20 * 5 = 72 px. A size of "0" makes the
                                 ' quotient infinite and CInt throws.
-                                yheight = CInt((288 / CInt(settings(jo.Key).Item("delaySize"))) * CInt(delaytimecount))
+                                barWidth = CInt((288 / CInt(settings(jo.Key).Item("delaySize"))) * CInt(delaytimecount))
                             End If
 
                             ' The bar is drawn on a band at y = 189, 60 px high, over the loaded
                             ' image.
-                            g.FillRectangle(New SolidBrush(Color.Green), 0, 189, yheight, 60)
+                            g.FillRectangle(New SolidBrush(Color.Green), 0, 189, barWidth, 60)
                             connection.SetTitleAsync(delaytimecount, jo.Key, SDKTarget.HardwareAndSoftware)
-                            connection.SetImageAsync(hHeight, jo.Key, SDKTarget.HardwareAndSoftware)
+                            connection.SetImageAsync(keyImage, jo.Key, SDKTarget.HardwareAndSoftware)
                             g.Dispose()
-                            hHeight.Dispose()
+                            keyImage.Dispose()
                         End If
                     End If
                 End If
@@ -491,9 +491,9 @@ Public Class Program
         End SyncLock
     End Sub
 
-    Public Shared Sub UpdateDelaySize(unit As String, delaytime As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Object)
-        SyncLock delaytime
-            For Each jo In delaytime.ToArray
+    Public Shared Sub UpdateDelaySize(unit As String, keys As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaysize As Object)
+        SyncLock keys
+            For Each jo In keys.ToArray
                 Dim delayunitid As JValue
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
@@ -506,11 +506,11 @@ Public Class Program
                             ' overwrite it. It is stored in seconds as a string and read back by
                             ' UpdateDelayTime.
                             If settings(jo.Key).Item("delaySize") Is Nothing Then
-                                settings(jo.Key).Item("delaySize") = JValue.CreateString(delaytimecount)
+                                settings(jo.Key).Item("delaySize") = JValue.CreateString(delaysize)
                             End If
-                            ' This points the delaytime entry at the settings object, so the
+                            ' This points the key's entry at the settings object, so the
                             ' stored size is what UpdateDelayTime reads.
-                            delaytime(jo.Key) = settings(jo.Key)
+                            keys(jo.Key) = settings(jo.Key)
                         End If
                     End If
                 End If
@@ -518,13 +518,13 @@ Public Class Program
         End SyncLock
     End Sub
 
-    Public Shared Sub UpdateDelayStatus(unit As String, delaytime As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Object)
+    Public Shared Sub UpdateDelayStatus(unit As String, keys As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, status As Object)
         ' One bitmap serves every matching key, and each branch paints the whole 40x40 area.
         ' States that match no branch change only the title.
-        Dim hHeight As New Bitmap(40, 40)
-        Dim g As Graphics = Graphics.FromImage(hHeight)
-        SyncLock delaytime
-            For Each jo In delaytime.ToArray
+        Dim keyImage As New Bitmap(40, 40)
+        Dim g As Graphics = Graphics.FromImage(keyImage)
+        SyncLock keys
+            For Each jo In keys.ToArray
                 Dim delayunitid As JValue
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
@@ -533,13 +533,13 @@ Public Class Program
                     If delayunitid IsNot Nothing Then
                         Dim unitid = DirectCast(DirectCast(settingsjo.Item("delayunitid"), JValue).Value, Object)
                         If unit = unitid Then
-                            If delaytimecount = "BUILDING" Then
+                            If status = "BUILDING" Then
                                 g.FillRectangle(New SolidBrush(Color.FromArgb(34, 139, 34)), 0, 0, 40, 40)
-                                connection.SetImageAsync(hHeight, jo.Key, SDKTarget.HardwareAndSoftware)
-                            ElseIf delaytimecount = "EXITING" Then
+                                connection.SetImageAsync(keyImage, jo.Key, SDKTarget.HardwareAndSoftware)
+                            ElseIf status = "EXITING" Then
                                 g.FillRectangle(New SolidBrush(Color.FromArgb(255, 255, 0)), 0, 0, 40, 40)
-                                connection.SetImageAsync(hHeight, jo.Key, SDKTarget.HardwareAndSoftware)
-                            ElseIf delaytimecount = "IDLE" Then
+                                connection.SetImageAsync(keyImage, jo.Key, SDKTarget.HardwareAndSoftware)
+                            ElseIf status = "IDLE" Then
                                 ' On IDLE, and on IN_DELAY or IN DELAY, the build and exit keys
                                 ' are forced back to their steady shade so they stop alternating.
                                 UpdateBuild(unit, delaybuild, connection, True)
@@ -548,51 +548,51 @@ Public Class Program
                                 ' The resource name must match the embedded resource exactly. If
                                 ' it does not, the stream is Nothing and Image.FromStream throws.
                                 Dim manifestStream = assembly.GetManifestResourceStream("fenritra.action1.bmp")
-                                hHeight = Image.FromStream(manifestStream)
-                                connection.SetImageAsync(hHeight, jo.Key, SDKTarget.HardwareAndSoftware)
-                            ElseIf delaytimecount = "IN_DELAY" Then
+                                keyImage = Image.FromStream(manifestStream)
+                                connection.SetImageAsync(keyImage, jo.Key, SDKTarget.HardwareAndSoftware)
+                            ElseIf status = "IN_DELAY" Then
                                 g.FillRectangle(New SolidBrush(Color.FromArgb(34, 139, 34)), 0, 0, 40, 40)
                                 UpdateBuild(unit, delaybuild, connection, True)
                                 UpdateExit(unit, delayexit, connection, True)
                                 ' The title shows "IN DELAY" with a space. After this
                                 ' reassignment, later keys in the loop take the "IN DELAY" branch,
                                 ' which draws the same image.
-                                delaytimecount = "IN DELAY"
-                                connection.SetImageAsync(hHeight, jo.Key, SDKTarget.HardwareAndSoftware)
-                            ElseIf delaytimecount = "IN DELAY" Then
+                                status = "IN DELAY"
+                                connection.SetImageAsync(keyImage, jo.Key, SDKTarget.HardwareAndSoftware)
+                            ElseIf status = "IN DELAY" Then
                                 g.FillRectangle(New SolidBrush(Color.FromArgb(34, 139, 34)), 0, 0, 40, 40)
                                 UpdateBuild(unit, delaybuild, connection, True)
                                 UpdateExit(unit, delayexit, connection, True)
-                                connection.SetImageAsync(hHeight, jo.Key, SDKTarget.HardwareAndSoftware)
+                                connection.SetImageAsync(keyImage, jo.Key, SDKTarget.HardwareAndSoftware)
                             End If
-                            connection.SetTitleAsync(delaytimecount, jo.Key, SDKTarget.HardwareAndSoftware)
+                            connection.SetTitleAsync(status, jo.Key, SDKTarget.HardwareAndSoftware)
                         End If
                     End If
                 End If
             Next
         End SyncLock
         g.Dispose()
-        hHeight.Dispose()
+        keyImage.Dispose()
     End Sub
-    Public Shared Sub UpdateImage(unit As String, delaytime As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Image)
-        SyncLock delaytime
-            For Each jo In delaytime.ToArray
+    Public Shared Sub UpdateImage(unit As String, keys As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, keyImage As Image)
+        SyncLock keys
+            For Each jo In keys.ToArray
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
                 If settingsjo IsNot Nothing AndAlso unit = settingsjo.Value(Of String)("delayunitid") Then
-                    connection.SetImageAsync(delaytimecount, jo.Key, SDKTarget.HardwareAndSoftware)
+                    connection.SetImageAsync(keyImage, jo.Key, SDKTarget.HardwareAndSoftware)
                 End If
             Next
         End SyncLock
     End Sub
     ''' <summary>
-    ''' The delaytime parameter receives delaybuild, and the SyncLock is taken on that dictionary.
+    ''' The keys parameter receives delaybuild, and the SyncLock is taken on that dictionary.
     ''' </summary>
-    Public Shared Sub UpdateBuild(unit As String, delaytime As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, Optional oride As Boolean = False)
-        Dim hHeight As New Bitmap(40, 40)
-        Dim g As Graphics = Graphics.FromImage(hHeight)
-        SyncLock delaytime
-            For Each jo In delaytime.ToArray
+    Public Shared Sub UpdateBuild(unit As String, keys As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, Optional oride As Boolean = False)
+        Dim keyImage As New Bitmap(40, 40)
+        Dim g As Graphics = Graphics.FromImage(keyImage)
+        SyncLock keys
+            For Each jo In keys.ToArray
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
                 If settingsjo IsNot Nothing AndAlso settingsjo.Item("delayunitid") IsNot Nothing Then
@@ -603,31 +603,31 @@ Public Class Program
                         If settings(jo.Key).Item("selectedValue") Is Nothing Then
                             settings(jo.Key).Item("selectedValue") = JValue.CreateString("1")
                         End If
-                        delaytime(jo.Key) = settings(jo.Key)
+                        keys(jo.Key) = settings(jo.Key)
                         ' Each BUILDING notification flips selectedValue between "0" and "1", so
                         ' the key alternates between LawnGreen and ForestGreen as notifications
                         ' arrive. With oride set it always lands on "0" and ForestGreen.
-                        If delaytime(jo.Key).Item("selectedValue") = "0" And oride = False Then
-                            delaytime(jo.Key).Item("selectedValue") = "1"
+                        If keys(jo.Key).Item("selectedValue") = "0" And oride = False Then
+                            keys(jo.Key).Item("selectedValue") = "1"
                             g.FillRectangle(New SolidBrush(Color.FromArgb(124, 252, 0)), 0, 0, 40, 40)
                         Else
-                            delaytime(jo.Key).Item("selectedValue") = "0"
+                            keys(jo.Key).Item("selectedValue") = "0"
                             g.FillRectangle(New SolidBrush(Color.FromArgb(34, 139, 34)), 0, 0, 40, 40)
                         End If
-                        connection.SetImageAsync(hHeight, jo.Key, SDKTarget.HardwareAndSoftware)
+                        connection.SetImageAsync(keyImage, jo.Key, SDKTarget.HardwareAndSoftware)
                     End If
                 End If
             Next
         End SyncLock
         g.Dispose()
-        hHeight.Dispose()
+        keyImage.Dispose()
     End Sub
 
-    Public Shared Sub UpdateExit(unit As String, delaytime As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, Optional oride As Boolean = False)
-        Dim hHeight As New Bitmap(40, 40)
-        Dim g As Graphics = Graphics.FromImage(hHeight)
-        SyncLock delaytime
-            For Each jo In delaytime.ToArray
+    Public Shared Sub UpdateExit(unit As String, keys As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, Optional oride As Boolean = False)
+        Dim keyImage As New Bitmap(40, 40)
+        Dim g As Graphics = Graphics.FromImage(keyImage)
+        SyncLock keys
+            For Each jo In keys.ToArray
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
                 If settingsjo IsNot Nothing AndAlso settingsjo.Item("delayunitid") IsNot Nothing Then
@@ -636,23 +636,23 @@ Public Class Program
                         If settings(jo.Key).Item("selectedValue") Is Nothing Then
                             settings(jo.Key).Item("selectedValue") = JValue.CreateString("1")
                         End If
-                        delaytime(jo.Key) = settings(jo.Key)
+                        keys(jo.Key) = settings(jo.Key)
                         ' The exit key works the same way, alternating light yellow and yellow,
                         ' and oride forces plain yellow.
-                        If delaytime(jo.Key).Item("selectedValue") = "0" And oride = False Then
-                            delaytime(jo.Key).Item("selectedValue") = "1"
+                        If keys(jo.Key).Item("selectedValue") = "0" And oride = False Then
+                            keys(jo.Key).Item("selectedValue") = "1"
                             g.FillRectangle(New SolidBrush(Color.FromArgb(255, 255, 153)), 0, 0, 40, 40)
                         Else
-                            delaytime(jo.Key).Item("selectedValue") = "0"
+                            keys(jo.Key).Item("selectedValue") = "0"
                             g.FillRectangle(New SolidBrush(Color.FromArgb(255, 255, 0)), 0, 0, 40, 40)
                         End If
-                        connection.SetImageAsync(hHeight, jo.Key, SDKTarget.HardwareAndSoftware)
+                        connection.SetImageAsync(keyImage, jo.Key, SDKTarget.HardwareAndSoftware)
                     End If
                 End If
             Next
         End SyncLock
         g.Dispose()
-        hHeight.Dispose()
+        keyImage.Dispose()
     End Sub
     Public Shared Sub bdstcpDataReceived(sender As TCPConnection, Data As String, BytesReceived As Long)
         ' Splitting on CR or LF handles bare and CRLF line ends alike. A CRLF pair leaves an empty
@@ -676,8 +676,8 @@ Public Class Program
             ElseIf receivedarray(i).Contains("DELAYSIZE=") = True Then
                 Dim delayvalue As String = Right(receivedarray(i), receivedarray(i).Length - receivedarray(i).IndexOf("DELAYSIZE=") - 10)
                 Dim delayunit As String = Mid(receivedarray(i), receivedarray(i).IndexOf("DELAY_") + 7, 1)
-                Dim delaytimecount = CInt(CInt(delayvalue) / 1000)
-                UpdateDelaySize(delayunit, delaytime, connection, delaytimecount.ToString)
+                Dim delaysize = CInt(CInt(delayvalue) / 1000)
+                UpdateDelaySize(delayunit, delaytime, connection, delaysize.ToString)
             ElseIf receivedarray(i).Contains("DELAYSTATUS=") = True Then
                 Dim delayvalue As String = Right(receivedarray(i), receivedarray(i).Length - receivedarray(i).IndexOf("DELAYSTATUS=") - 12)
                 Dim delayunit As String = Mid(receivedarray(i), receivedarray(i).IndexOf("DELAY_") + 7, 1)
