@@ -343,7 +343,7 @@ Public Class Program
                 If settingsjo IsNot Nothing Then
                     ' This path has no such check. A missing delayunitid throws and is swallowed
                     ' by the Catch below, so only this query is lost.
-                    Dim unitid = DirectCast(TryCast(settingsjo.Item("delayunitid"), JValue).Value, Object)
+                    Dim unitid = TryCast(settingsjo.Item("delayunitid"), JValue).Value
                     bdstcp.SendData("LOGIN" & vbCrLf &
                             "GET DELAY_" & unitid & ".DELAYSIZE" & vbCrLf)
                     bdstcp.SendData("LOGIN" & vbCrLf &
@@ -366,7 +366,7 @@ Public Class Program
         Dim jo As JObject
         settings.TryGetValue(context, jo)
         If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
-            Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
+            Dim unitid = DirectCast(jo("delayunitid"), JValue).Value
             bdstcp.SendData("LOGIN" & vbCrLf &
                 "SET DELAY_" & unitid & ".CENSOR=" & value.ToUpper & vbCrLf)
         End If
@@ -376,7 +376,7 @@ Public Class Program
         Dim jo As JObject
         settings.TryGetValue(context, jo)
         If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
-            Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
+            Dim unitid = DirectCast(jo("delayunitid"), JValue).Value
             bdstcp.SendData("LOGIN" & vbCrLf &
                         "SET DELAY_" & unitid & ".COUGH=" & value.ToUpper & vbCrLf)
         End If
@@ -386,7 +386,7 @@ Public Class Program
         Dim jo As JObject
         settings.TryGetValue(context, jo)
         If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
-            Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
+            Dim unitid = DirectCast(jo("delayunitid"), JValue).Value
             bdstcp.SendData("LOGIN" & vbCrLf &
                         "SET DELAY_" & unitid & ".CENSORPOST=" & value.ToUpper & vbCrLf)
         End If
@@ -396,7 +396,7 @@ Public Class Program
         Dim jo As JObject
         settings.TryGetValue(context, jo)
         If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
-            Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
+            Dim unitid = DirectCast(jo("delayunitid"), JValue).Value
             bdstcp.SendData("LOGIN" & vbCrLf &
                         "SET DELAY_" & unitid & ".DELAYCONTROL=BUILD" & vbCrLf)
         End If
@@ -406,7 +406,7 @@ Public Class Program
         Dim jo As JObject
         settings.TryGetValue(context, jo)
         If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
-            Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
+            Dim unitid = DirectCast(jo("delayunitid"), JValue).Value
             bdstcp.SendData("LOGIN" & vbCrLf &
                             "SET DELAY_" & unitid & ".DELAYCONTROL=EXIT" & vbCrLf)
         End If
@@ -416,7 +416,7 @@ Public Class Program
         Dim jo As JObject
         settings.TryGetValue(context, jo)
         If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
-            Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
+            Dim unitid = DirectCast(jo("delayunitid"), JValue).Value
             bdstcp.SendData("LOGIN" & vbCrLf &
                             "SET DELAY_" & unitid & ".DELAYCONTROL=DUMP" & vbCrLf)
         End If
@@ -426,7 +426,7 @@ Public Class Program
         Dim jo As JObject
         settings.TryGetValue(context, jo)
         If jo IsNot Nothing AndAlso jo("delayunitid") IsNot Nothing Then
-            Dim unitid = DirectCast(DirectCast(jo("delayunitid"), JValue).Value, Object)
+            Dim unitid = DirectCast(jo("delayunitid"), JValue).Value
             bdstcp.SendData("LOGIN" & vbCrLf &
                             "SET DELAY_" & unitid & ".DELAYCONTROL=DUMPALL" & vbCrLf)
         End If
@@ -449,7 +449,7 @@ Public Class Program
     ''' Draws the delay-time bar on every delaytime key whose delayunitid matches the reply's unit,
     ''' and sets the whole seconds as the title.
     ''' </summary>
-    Public Shared Sub UpdateDelayTime(unit As String, keys As Dictionary(Of String, Newtonsoft.Json.Linq.JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Object)
+    Public Shared Sub UpdateDelayTime(unit As String, keys As Dictionary(Of String, JObject), connection As streamdeck_client_csharp.StreamDeckConnection, delaytimecount As Object)
         SyncLock keys
             For Each jo In keys.ToArray
                 Dim delayunitid As JValue
@@ -458,7 +458,7 @@ Public Class Program
                 If settingsjo IsNot Nothing Then
                     settingsjo.TryGetValue("delayunitid", delayunitid)
                     If delayunitid IsNot Nothing Then
-                        Dim unitid = DirectCast(DirectCast(settingsjo.Item("delayunitid"), JValue).Value, Object)
+                        Dim unitid = DirectCast(settingsjo.Item("delayunitid"), JValue).Value
                         ' This late-bound compare lets a numeric delayunitid in the settings match
                         ' the one-character string parsed from the reply.
                         If unit = unitid Then
@@ -500,7 +500,7 @@ Public Class Program
                 If settingsjo IsNot Nothing Then
                     settingsjo.TryGetValue("delayunitid", delayunitid)
                     If delayunitid IsNot Nothing Then
-                        Dim unitid = DirectCast(DirectCast(settingsjo.Item("delayunitid"), JValue).Value, Object)
+                        Dim unitid = DirectCast(settingsjo.Item("delayunitid"), JValue).Value
                         If unit = unitid Then
                             ' Only the first DELAYSIZE reply is kept, and later replies do not
                             ' overwrite it. It is stored in seconds as a string and read back by
@@ -531,7 +531,7 @@ Public Class Program
                 If settingsjo IsNot Nothing Then
                     settingsjo.TryGetValue("delayunitid", delayunitid)
                     If delayunitid IsNot Nothing Then
-                        Dim unitid = DirectCast(DirectCast(settingsjo.Item("delayunitid"), JValue).Value, Object)
+                        Dim unitid = DirectCast(settingsjo.Item("delayunitid"), JValue).Value
                         If unit = unitid Then
                             If status = "BUILDING" Then
                                 g.FillRectangle(New SolidBrush(Color.FromArgb(34, 139, 34)), 0, 0, 40, 40)
@@ -596,7 +596,7 @@ Public Class Program
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
                 If settingsjo IsNot Nothing AndAlso settingsjo.Item("delayunitid") IsNot Nothing Then
-                    Dim unitid = DirectCast(DirectCast(settingsjo.Item("delayunitid"), JValue).Value, Object)
+                    Dim unitid = DirectCast(settingsjo.Item("delayunitid"), JValue).Value
                     If unit = unitid Then
                         ' A missing selectedValue starts as "1", so the first update without oride
                         ' leaves the key in the dark shade.
@@ -631,7 +631,7 @@ Public Class Program
                 Dim settingsjo As JObject
                 settings.TryGetValue(jo.Key, settingsjo)
                 If settingsjo IsNot Nothing AndAlso settingsjo.Item("delayunitid") IsNot Nothing Then
-                    Dim unitid = DirectCast(DirectCast(settingsjo.Item("delayunitid"), JValue).Value, Object)
+                    Dim unitid = DirectCast(settingsjo.Item("delayunitid"), JValue).Value
                     If unit = unitid Then
                         If settings(jo.Key).Item("selectedValue") Is Nothing Then
                             settings(jo.Key).Item("selectedValue") = JValue.CreateString("1")
