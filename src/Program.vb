@@ -1,10 +1,7 @@
-Imports System.Reflection
 Imports System.Drawing
 Imports System.Threading
 Imports CommandLine
-Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports System.Net.Sockets
 Imports streamdeck_client_csharp
 Imports [Option] = CommandLine.OptionAttribute
 
@@ -59,9 +56,6 @@ Public Class Program
 
     <STAThread()>
     Public Shared Sub Main(args As String())
-        Dim assembly = Reflection.Assembly.GetExecutingAssembly()
-        Dim resources = assembly.GetManifestResourceNames
-
         Dim parser As Parser
 
         ' Single-dash arguments such as "-port" are turned into "--port" so the parser matches
@@ -114,7 +108,6 @@ Public Class Program
         Dim stashed = New List(Of String)()
 
         settings = New Dictionary(Of String, JObject)()
-        Dim started As Boolean = True
 
         Startbdstcp()
 
@@ -128,42 +121,30 @@ Public Class Program
                                                      End If
                                                  Case "com.gallerel.bds.dump"
                                                      If settings.ContainsKey(args.Event.Context) = True Then
-                                                         If settings.ContainsKey(args.Event.Context) = True Then
-                                                             SendDumpCommand(args.Event.Context)
-                                                         End If
+                                                         SendDumpCommand(args.Event.Context)
                                                      End If
                                                  Case "com.gallerel.bds.dumpall"
                                                      If settings.ContainsKey(args.Event.Context) = True Then
-                                                         If settings.ContainsKey(args.Event.Context) = True Then
-                                                             SendDumpAllCommand(args.Event.Context)
-                                                         End If
+                                                         SendDumpAllCommand(args.Event.Context)
                                                      End If
                                                  Case "com.gallerel.bds.exit"
                                                      If settings.ContainsKey(args.Event.Context) = True Then
-                                                         If settings.ContainsKey(args.Event.Context) = True Then
-                                                             SendExitCommand(args.Event.Context)
-                                                         End If
+                                                         SendExitCommand(args.Event.Context)
                                                      End If
                                                  Case "com.gallerel.bds.censorpre"
                                                      If settings.ContainsKey(args.Event.Context) = True Then
-                                                         If settings.ContainsKey(args.Event.Context) = True Then
-                                                             ' Censor and cough are held keys. Key down sends
-                                                             ' TRUE and key up sends FALSE, because CStr(True) is
-                                                             ' "True", which the send upper-cases.
-                                                             SendCensorPreCommand(args.Event.Context, CStr(True))
-                                                         End If
+                                                         ' Censor and cough are held keys. Key down sends
+                                                         ' TRUE and key up sends FALSE, because CStr(True) is
+                                                         ' "True", which the send upper-cases.
+                                                         SendCensorPreCommand(args.Event.Context, CStr(True))
                                                      End If
                                                  Case "com.gallerel.bds.censorpost"
                                                      If settings.ContainsKey(args.Event.Context) = True Then
-                                                         If settings.ContainsKey(args.Event.Context) = True Then
-                                                             SendCensorPostCommand(args.Event.Context, CStr(True))
-                                                         End If
+                                                         SendCensorPostCommand(args.Event.Context, CStr(True))
                                                      End If
                                                  Case "com.gallerel.bds.cough"
                                                      If settings.ContainsKey(args.Event.Context) = True Then
-                                                         If settings.ContainsKey(args.Event.Context) = True Then
-                                                             SendCoughCommand(args.Event.Context, CStr(True))
-                                                         End If
+                                                         SendCoughCommand(args.Event.Context, CStr(True))
                                                      End If
                                              End Select
                                          End Function
@@ -172,21 +153,15 @@ Public Class Program
                                            Select Case args.[Event].Action
                                                Case "com.gallerel.bds.censorpre"
                                                    If settings.ContainsKey(args.Event.Context) = True Then
-                                                       If settings.ContainsKey(args.Event.Context) = True Then
-                                                           SendCensorPreCommand(args.Event.Context, CStr(False))
-                                                       End If
+                                                       SendCensorPreCommand(args.Event.Context, CStr(False))
                                                    End If
                                                Case "com.gallerel.bds.censorpost"
                                                    If settings.ContainsKey(args.Event.Context) = True Then
-                                                       If settings.ContainsKey(args.Event.Context) = True Then
-                                                           SendCensorPostCommand(args.Event.Context, CStr(False))
-                                                       End If
+                                                       SendCensorPostCommand(args.Event.Context, CStr(False))
                                                    End If
                                                Case "com.gallerel.bds.cough"
                                                    If settings.ContainsKey(args.Event.Context) = True Then
-                                                       If settings.ContainsKey(args.Event.Context) = True Then
-                                                           SendCoughCommand(args.Event.Context, CStr(False))
-                                                       End If
+                                                       SendCoughCommand(args.Event.Context, CStr(False))
                                                    End If
                                            End Select
                                        End Function
@@ -237,10 +212,8 @@ Public Class Program
                                             End Function
 
         AddHandler connection.OnDidReceiveGlobalSettings, Function()
-                                                              Dim test As String = ""
                                                           End Function
         AddHandler connection.OnPropertyInspectorDidAppear, Function()
-                                                                Dim test As String = ""
                                                             End Function
         AddHandler connection.OnPropertyInspectorDidDisappear, Function()
                                                                End Function
@@ -657,7 +630,7 @@ Public Class Program
     Public Shared Sub bdstcpDataReceived(sender As TCPConnection, Data As String, BytesReceived As Long)
         ' Splitting on CR or LF handles bare and CRLF line ends alike. A CRLF pair leaves an empty
         ' element between them, which matches none of the checks below and is skipped.
-        Dim receivedarray = Data.Split(ControlChars.Cr, ControlChars.Cr, ControlChars.Lf)
+        Dim receivedarray = Data.Split(ControlChars.Cr, ControlChars.Lf)
         For i = 0 To receivedarray.Count - 1
             If receivedarray(i).Contains("DELAYTIME=") = True Then
                 ' 10 is the length of "DELAYTIME=", so this keeps everything after the equals
